@@ -324,7 +324,7 @@ Public Class Converter
                 ' An opening tag found before lnEnd is nested and needs a further "</table>". If
                 ' none is found, the output is cut at the outer table's start.
                 While lbPass
-                    Dim lnNextEnd As Integer = lsOutput.IndexOf("</table>", lnEnd, StringComparison.CurrentCultureIgnoreCase)
+                    Dim lnNextEnd As Integer = lsOutput.IndexOf("</table>", lnEnd + 1, StringComparison.CurrentCultureIgnoreCase)
                     If lnNextEnd < 0 Then
                         ' Nested table does not have an end, Truncate to lnPos, exit loop
                         lsOutput = lsOutput.Substring(0, lnPos)

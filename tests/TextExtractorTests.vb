@@ -34,8 +34,7 @@ Public Class TextExtractorTests
         Assert.StartsWith("From: ann@example.com" & vbCrLf & "To:  bob@example.com, dee@example.com" & vbCrLf &
                           "Sent: 04 Mar 2026 05:06:07" & vbCrLf & "Plan" & vbCrLf & "Body text", sText)
         Assert.Contains(vbCrLf & vbCrLf & "Attached notes", sText)
-        Assert.Contains("Subject: Inner", sText.Replace(vbCrLf & "Inner", vbCrLf & "Subject: Inner"))
-        Assert.Contains("Nested body", sText)
+        Assert.Contains(vbCrLf & "Inner" & vbCrLf & "Nested body", sText)
     End Sub
 
     <Fact>

@@ -9,6 +9,10 @@ Namespace iwantedue.OutlookStorage
         Implements IDisposable
 
         Private ReadOnly moMessage As Storage.Message
+        ' Built on first use, since callers index these lists inside loops.
+        Private moRecipients As List(Of Recipient)
+        Private moAttachments As List(Of Attachment)
+        Private moMessages As List(Of Message)
 
         ''' <summary>
         ''' The stream is copied first, since callers dispose it before they read the message.
@@ -55,7 +59,8 @@ Namespace iwantedue.OutlookStorage
 
         Public ReadOnly Property Recipients As List(Of Recipient)
             Get
-                Return moMessage.Recipients.Select(Function(r) New Recipient With {.DisplayName = r.DisplayName, .EmailNOLDAP = r.Email}).ToList()
+                If moRecipients Is Nothing Then moRecipients = moMessage.Recipients.Select(Function(r) New Recipient With {.DisplayName = r.DisplayName, .EmailNOLDAP = r.Email}).ToList()
+                Return moRecipients
             End Get
         End Property
 
@@ -80,13 +85,15 @@ Namespace iwantedue.OutlookStorage
         ''' <summary>The attached files; attached messages are in Messages.</summary>
         Public ReadOnly Property Attachments As List(Of Attachment)
             Get
-                Return moMessage.Attachments.OfType(Of Storage.Attachment)().Select(Function(a) New Attachment With {.Filename = a.FileName, .Data = a.Data}).ToList()
+                If moAttachments Is Nothing Then moAttachments = moMessage.Attachments.OfType(Of Storage.Attachment)().Select(Function(a) New Attachment With {.Filename = a.FileName, .Data = a.Data}).ToList()
+                Return moAttachments
             End Get
         End Property
 
         Public ReadOnly Property Messages As List(Of Message)
             Get
-                Return moMessage.Attachments.OfType(Of Storage.Message)().Select(Function(m) New Message(m)).ToList()
+                If moMessages Is Nothing Then moMessages = moMessage.Attachments.OfType(Of Storage.Message)().Select(Function(m) New Message(m)).ToList()
+                Return moMessages
             End Get
         End Property
 

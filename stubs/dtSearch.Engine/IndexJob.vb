@@ -16,6 +16,16 @@ Namespace dtSearch.Engine
         Public Fields As String
         ''' <summary>The text's words, then the field values' words, lower-cased.</summary>
         Public Words As String()
+
+        ''' <summary>Fields as name/value pairs.</summary>
+        Public Function FieldPairs() As List(Of KeyValuePair(Of String, String))
+            Dim sPairs() As String = If(Fields, "").Split(ControlChars.Tab)
+            Dim oFields As New List(Of KeyValuePair(Of String, String))
+            For i As Integer = 0 To sPairs.Length - 2 Step 2
+                oFields.Add(New KeyValuePair(Of String, String)(sPairs(i), sPairs(i + 1)))
+            Next
+            Return oFields
+        End Function
     End Class
 
     Friend Class IndexFile
@@ -132,16 +142,16 @@ Namespace dtSearch.Engine
                 Dim oSource As DataSource = DataSourceToIndex
                 oSource.Rewind()
                 Do While oSource.GetNextDoc()
-                    Dim sText As String = If(oSource.DocIsFile, FileConverter.ReadFile(oSource.DocName), oSource.DocText)
-                    Dim oWords As List(Of String) = FileConverter.WordsOf(sText)
-                    Dim sFields() As String = If(oSource.DocFields, "").Split(ControlChars.Tab)
-                    For i As Integer = 1 To sFields.Length - 1 Step 2
-                        oWords.AddRange(FileConverter.WordsOf(sFields(i)))
-                    Next
-                    oIndex.Remove(oSource.DocName)
-                    oIndex.Docs.Add(New IndexedDoc With {.Name = oSource.DocName, .DisplayName = oSource.DocDisplayName,
+                    Dim oDoc As New IndexedDoc With {.Name = oSource.DocName, .DisplayName = oSource.DocDisplayName,
                         .IsFile = oSource.DocIsFile, .Created = oSource.DocCreatedDate, .Modified = oSource.DocModifiedDate,
-                        .Fields = oSource.DocFields, .Words = oWords.ToArray()})
+                        .Fields = oSource.DocFields}
+                    Dim oWords As List(Of String) = FileConverter.WordsOf(If(oDoc.IsFile, FileConverter.ReadFile(oDoc.Name), oSource.DocText))
+                    For Each oField As KeyValuePair(Of String, String) In oDoc.FieldPairs()
+                        oWords.AddRange(FileConverter.WordsOf(oField.Value))
+                    Next
+                    oDoc.Words = oWords.ToArray()
+                    oIndex.Remove(oDoc.Name)
+                    oIndex.Docs.Add(oDoc)
                 Loop
             End If
         End Sub

@@ -54,7 +54,10 @@ Namespace dtSearch.Engine
                             bFound = True
                         End If
                     Next
-                    bMatch = bMatch AndAlso bFound
+                    If Not bFound Then
+                        bMatch = False
+                        Exit For
+                    End If
                 Next
                 If Not bMatch Then Continue For
                 If AutoStopLimit > 0 AndAlso Results.Items.Count >= AutoStopLimit Then
@@ -109,18 +112,9 @@ Namespace dtSearch.Engine
                                <Hits><%= String.Join(" ", i.Hits) %></Hits>
                                <Created><%= i.Doc.Created.ToString("s") %></Created>
                                <Modified><%= i.Doc.Modified.ToString("s") %></Modified>
-                               <Fields><%= From f In Fields(i) Where i.StoredFields.Contains(f.Key) Select <Field Name=<%= f.Key %>><%= f.Value %></Field> %></Fields>
+                               <Fields><%= From f In i.Doc.FieldPairs() Where i.StoredFields.Contains(f.Key) Select <Field Name=<%= f.Key %>><%= f.Value %></Field> %></Fields>
                            </Item> %>
                    </SearchResults>.ToString()
-        End Function
-
-        Private Shared Function Fields(ByVal oItem As Item) As List(Of KeyValuePair(Of String, String))
-            Dim sPairs() As String = If(oItem.Doc.Fields, "").Split(ControlChars.Tab)
-            Dim oFields As New List(Of KeyValuePair(Of String, String))
-            For i As Integer = 0 To sPairs.Length - 2 Step 2
-                oFields.Add(New KeyValuePair(Of String, String)(sPairs(i), sPairs(i + 1)))
-            Next
-            Return oFields
         End Function
 
     End Class

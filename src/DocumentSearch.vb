@@ -70,6 +70,7 @@ Public Class DocumentSearch
 
         Dim sXML As String
         sXML = Results.SerializeAsXml()
+        oSearchJob.Dispose()
 
         Return sXML
     End Function

@@ -105,10 +105,9 @@ Public Class TextExtractor
             Dim nErrorCount As Integer = 0
             Dim sErrorText As String = ""
             Try
-                Dim f As IO.FileStream
-                f = IO.File.OpenRead(msInputFile)
-                oMsg = New iwantedue.OutlookStorage.Message(f)
-                f.Dispose()
+                Using f As IO.FileStream = IO.File.OpenRead(msInputFile)
+                    oMsg = New iwantedue.OutlookStorage.Message(f)
+                End Using
                 bHaveMsg = True
             Catch ex As Exception
                 nErrorCount += 1
@@ -119,14 +118,13 @@ Public Class TextExtractor
             End Try
             ' The second attempt reads a temporary copy of the file instead of the original.
             If Not bHaveMsg Then
-                Dim f As IO.FileStream
+                Dim xfer As String = ""
                 Try
-                    Dim xfer As String = IO.Path.GetTempFileName()
+                    xfer = IO.Path.GetTempFileName()
                     IO.File.Copy(msInputFile, xfer, True)
-                    f = IO.File.OpenRead(xfer)
-                    oMsg = New iwantedue.OutlookStorage.Message(f)
-                    f.Dispose()
-                    IO.File.Delete(xfer)
+                    Using f As IO.FileStream = IO.File.OpenRead(xfer)
+                        oMsg = New iwantedue.OutlookStorage.Message(f)
+                    End Using
                     bHaveMsg = True
                 Catch ex As Exception
                     nErrorCount += 1
@@ -134,6 +132,8 @@ Public Class TextExtractor
                         sErrorText &= vbCrLf
                     End If
                     sErrorText &= ex.ToString() & ": " & ex.Message
+                Finally
+                    If xfer <> "" Then IO.File.Delete(xfer)
                 End Try
             End If
             ' If either attempt opened the message, errors recorded by a failed first attempt
@@ -145,12 +145,15 @@ Public Class TextExtractor
             mlErrorCount = nErrorCount
             msErrors = sErrorText
             ' The output is set only when a message was opened.
-            If nErrorCount = 0 Then
-                msOutputString = GetMessageText(oMsg)
-            End If
-            If oMsg IsNot Nothing Then
-                oMsg.Dispose()
-            End If
+            Try
+                If nErrorCount = 0 Then
+                    msOutputString = GetMessageText(oMsg)
+                End If
+            Finally
+                If oMsg IsNot Nothing Then
+                    oMsg.Dispose()
+                End If
+            End Try
             oMsg = Nothing
             GC.Collect()
         End If
@@ -219,7 +222,7 @@ Public Class TextExtractor
         Try
             ' If the date cannot be read, the Sent line stays empty. The month name follows
             ' the current culture.
-            msDetect = oMsg.ReceivedOrSentTime.ToString("dd MMM yyyy hh:mm:ss")
+            msDetect = oMsg.ReceivedOrSentTime.ToString("dd MMM yyyy HH:mm:ss")
         Catch ex As Exception
 
         End Try
@@ -280,6 +283,7 @@ Public Class TextExtractor
                     ' through the message branch again.
                     oExtractor.InputFile = ms
                     oExtractor.Execute()
+                    IO.File.Delete(ms)
                     If oExtractor.ErrorCount > 0 Then
                         ' Errors from attachments add to this instance's count and text, which
                         ' Execute has just set.

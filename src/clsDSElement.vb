@@ -248,23 +248,26 @@ Public Class clsDSElement
 
         'open msg file
         Dim msgStream As Stream = File.Open(mstrDocName, FileMode.Open, FileAccess.Read)
-        Dim msg As New iwantedue.OutlookStorage.Message(msgStream)
+        Dim msg As iwantedue.OutlookStorage.Message
+        Try
+            msg = New iwantedue.OutlookStorage.Message(msgStream)
 
-        'get subject, etc
-        mstrSubject = msg.Subject
-        mstrFrom = msg.From
-        msSent = msg.ReceivedOrSentTime.ToString
+            'get subject, etc
+            mstrSubject = msg.Subject
+            mstrFrom = msg.From
+            msSent = msg.ReceivedOrSentTime.ToString
 
-        'get recipients
-        ReDim mstrRecipientNames(msg.Recipients.Count - 1)
-        ' With no recipients the array is empty and the header shows an empty recipient cell.
-        For intLoop As Integer = 0 To msg.Recipients.Count - 1
-            Dim oRecipient As Recipient = msg.Recipients(intLoop)
-            mstrRecipientNames(intLoop) = oRecipient.DisplayName
-        Next
-
-        'close msg file
-        msgStream.Dispose()
+            'get recipients
+            ReDim mstrRecipientNames(msg.Recipients.Count - 1)
+            ' With no recipients the array is empty and the header shows an empty recipient cell.
+            For intLoop As Integer = 0 To msg.Recipients.Count - 1
+                Dim oRecipient As Recipient = msg.Recipients(intLoop)
+                mstrRecipientNames(intLoop) = oRecipient.DisplayName
+            Next
+        Finally
+            'close msg file
+            msgStream.Dispose()
+        End Try
 
         'get HTML body
         mstrDocText = msg.BodyHTML
@@ -338,17 +341,19 @@ Public Class clsDSElement
             oConverter.InputFile = tempFile
             oConverter.OutputFormat = OutputType.html
             oConverter.OutputToString = True
-            oConverter.Execute()
+            Try
+                oConverter.Execute()
 
-            'get string
-            mstrDocText = oConverter.OutputString
+                'get string
+                mstrDocText = oConverter.OutputString
 
-            'release instance
-            oConverter = Nothing
-
-            'delete the temp file now we don't need it anymore
-            System.IO.File.Delete(tempFile)
-            System.IO.File.Delete(tempBase)
+                'release instance
+                oConverter = Nothing
+            Finally
+                'delete the temp file now we don't need it anymore
+                System.IO.File.Delete(tempFile)
+                System.IO.File.Delete(tempBase)
+            End Try
 
             'release temp file stream
             System.GC.Collect()
@@ -372,16 +377,18 @@ Public Class clsDSElement
             oConverter.InputFile = tempFile
             oConverter.OutputFormat = OutputType.html
             oConverter.OutputToString = True
-            oConverter.Execute()
+            Try
+                oConverter.Execute()
 
-            mstrDocText = oConverter.OutputString
+                mstrDocText = oConverter.OutputString
 
-            'release instance
-            oConverter = Nothing
-
-            'delete the temp file now we don't need it anymore
-            System.IO.File.Delete(tempFile)
-            System.IO.File.Delete(tempBase)
+                'release instance
+                oConverter = Nothing
+            Finally
+                'delete the temp file now we don't need it anymore
+                System.IO.File.Delete(tempFile)
+                System.IO.File.Delete(tempBase)
+            End Try
 
             'release temp file stream
             System.GC.Collect()
@@ -513,7 +520,7 @@ Public Class clsDSElement
             ElseIf strChar >= "0" And strChar <= "9" Then
                 strNew = strNew & strChar
             Else
-                strNew = strNew & "&#" & Asc(strChar) & ";"
+                strNew = strNew & "&#" & AscW(strChar) & ";"
             End If
         Next
 

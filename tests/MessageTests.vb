@@ -31,11 +31,11 @@ Public Class MessageTests
 
     <Fact>
     Public Sub HeaderValuesAreEscapedAndRecipientsJoined()
-        Dim sFile As String = WriteMsg(Path.Combine(msFolder, "y.msg"), "Budget & plan", "Body", {"bob@example.com", "Bob", "cy@example.com", "Cy <Ops>"})
+        Dim sFile As String = WriteMsg(Path.Combine(msFolder, "y.msg"), "Budget & plan Ω", "Body", {"bob@example.com", "Bob", "cy@example.com", "Cy <Ops>"})
         Dim oElement As New clsDSElement
         oElement.DocName = sFile
         Assert.Contains(">Ann Lee<!-- field: -->", oElement.DocText)
-        Assert.Contains(">Budget &#38; plan<!-- field: -->", oElement.DocText)
+        Assert.Contains(">Budget &#38; plan &#937;<!-- field: -->", oElement.DocText)
         Assert.Contains(">Bob<br>Cy &#60;Ops&#62;" & vbCrLf, oElement.DocText)
     End Sub
 

@@ -30,7 +30,9 @@ Public Class TextExtractorTests
         Dim sInner As String = WriteMsg(Path.Combine(msFolder, "inner.msg"), "Inner", "Nested body", {"cy@example.com", "Cy"})
         Dim sFile As String = WriteMsg(Path.Combine(msFolder, "m.msg"), "Plan", "Body text", {"bob@example.com", "Bob", "dee@example.com", "Dee"},
                                        WriteFile("notes.txt", "Attached notes"), sInner)
+        Dim nLeft As Integer = Directory.GetFiles(Path.GetTempPath(), "*notes.txt").Length
         Dim sText As String = Extract(sFile)
+        Assert.Equal(nLeft, Directory.GetFiles(Path.GetTempPath(), "*notes.txt").Length)
         Assert.StartsWith("From: ann@example.com" & vbCrLf & "To:  bob@example.com, dee@example.com" & vbCrLf &
                           "Sent: 04 Mar 2026 05:06:07" & vbCrLf & "Plan" & vbCrLf & "Body text", sText)
         Assert.Contains(vbCrLf & vbCrLf & "Attached notes", sText)

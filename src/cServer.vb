@@ -56,16 +56,15 @@ Public Class cServer
         oJob.CreateCaseSensitive = False
         oJob.CreateAccentSensitive = False
 
-        Dim lnCrXML As Integer
-        lnCrXML = 1024
+        Dim lnMaxMemMB As Integer
+        lnMaxMemMB = 1024
 
         ' Any reported error reruns the whole job with 512 MB more, starting at 1024: 1024, 1536,
         ' ... 8192. After the 15th failed run at 8192 it returns False. An exception from Execute
         ' returns False at once, with no retry.
         Do
-            Dim lnErr As Integer = 0
             Try
-                oJob.MaxMemToUseMB = lnCrXML
+                oJob.MaxMemToUseMB = lnMaxMemMB
                 oJob.Execute()
             Catch ex As Exception
                 Return False
@@ -74,12 +73,10 @@ Public Class cServer
 
             Dim oErrors As dtSearch.Engine.JobErrorInfo = oJob.Errors
             If oErrors.Count = 0 Then Exit Do
-            If lnCrXML > 8191 Then
-                Dim lsError As String
-                lsError = oErrors.Code(0).ToString & ": " & oErrors.Message(0)
+            If lnMaxMemMB > 8191 Then
                 Return False
             Else
-                lnCrXML = lnCrXML + 512
+                lnMaxMemMB = lnMaxMemMB + 512
             End If
         Loop
 
@@ -112,13 +109,12 @@ Public Class cServer
         oJob.CreateCaseSensitive = False
         oJob.CreateAccentSensitive = False
 
-        Dim lnCrXML As Integer
-        lnCrXML = 1024
+        Dim lnMaxMemMB As Integer
+        lnMaxMemMB = 1024
 
         Do
-            Dim lnErr As Integer = 0
             Try
-                oJob.MaxMemToUseMB = lnCrXML
+                oJob.MaxMemToUseMB = lnMaxMemMB
                 oJob.Execute()
             Catch ex As Exception
                 Return False
@@ -127,12 +123,10 @@ Public Class cServer
 
             Dim oErrors As dtSearch.Engine.JobErrorInfo = oJob.Errors
             If oErrors.Count = 0 Then Exit Do
-            If lnCrXML > 8191 Then
-                Dim lsError As String
-                lsError = oErrors.Code(0).ToString & ": " & oErrors.Message(0)
+            If lnMaxMemMB > 8191 Then
                 Return False
             Else
-                lnCrXML = lnCrXML + 512
+                lnMaxMemMB = lnMaxMemMB + 512
             End If
         Loop
 
@@ -174,11 +168,11 @@ Public Class cServer
             Return False
         End Try
 
-        Dim lnCrXML As Integer
-        lnCrXML = 1024 ' 1024 MB - start low 
+        Dim lnMaxMemMB As Integer
+        lnMaxMemMB = 1024 ' 1024 MB - start low 
         Do
             Try
-                ISE.MaxMemToUseMB = lnCrXML
+                ISE.MaxMemToUseMB = lnMaxMemMB
                 ISE.Execute()
             Catch ex As Exception
                 ISE = Nothing
@@ -198,12 +192,10 @@ Public Class cServer
             If Not (lbErr) Then
                 Exit Do
             Else
-                If lnCrXML > 8191 Then
-                    Dim lsError As String = ""
-                    lsError = oErrors.Code(0).ToString & " - " & oErrors.Message(0)
+                If lnMaxMemMB > 8191 Then
                     Return False
                 Else
-                    lnCrXML += 512
+                    lnMaxMemMB += 512
                 End If
             End If
         Loop
@@ -245,11 +237,11 @@ Public Class cServer
             Return False
         End Try
 
-        Dim lnCrXML As Integer
-        lnCrXML = 1024
+        Dim lnMaxMemMB As Integer
+        lnMaxMemMB = 1024
         Do
             Try
-                ISE.MaxMemToUseMB = lnCrXML
+                ISE.MaxMemToUseMB = lnMaxMemMB
                 ISE.Execute()
             Catch ex As Exception
                 MsgBox("Execute: " & ex.ToString & ": " & ex.Message)
@@ -259,13 +251,13 @@ Public Class cServer
 
             Dim oErrors As dtSearch.Engine.JobErrorInfo = ISE.Errors()
             If oErrors.Count = 0 Then Exit Do
-            If lnCrXML > 8191 Then
+            If lnMaxMemMB > 8191 Then
                 Dim msg As String
                 msg = oErrors.Code(0).ToString & " - " & oErrors.Message(0)
                 MsgBox("ISE: " & msg)
                 Return False
             Else
-                lnCrXML += 512
+                lnMaxMemMB += 512
             End If
         Loop
         Return True

@@ -4,13 +4,11 @@ Public Class cWordListBuilder
     Private moWLB As New WordListBuilder
 
     ''' <summary>
-    ''' The engine result is converted to Boolean through a String. An exception gives False.
+    ''' An exception gives False.
     ''' </summary>
     Public Function OpenIndex(ByVal sIndex As String) As Boolean
-        Dim lOutput As String
         Try
-            lOutput = moWLB.OpenIndex(sIndex)
-            Return lOutput
+            Return moWLB.OpenIndex(sIndex)
         Catch ex As Exception
             Return False
         End Try
@@ -32,10 +30,8 @@ Public Class cWordListBuilder
     ''' An exception, such as an index out of range, returns "".
     ''' </summary>
     Public Function GetNthWord(ByVal nWordNumber As Integer) As String
-        Dim lOutput As String
         Try
-            lOutput = moWLB.GetNthWord(nWordNumber)
-            Return lOutput
+            Return moWLB.GetNthWord(nWordNumber)
         Catch ex As Exception
             Return ""
         End Try

@@ -98,7 +98,7 @@ Public Class TextExtractor
             GC.Collect()
         Else
             '***************************************************************************
-            '* Use the iwanteddue.OutlookStorage.Message object to get the relevant text.
+            '* Use the iwantedue.OutlookStorage.Message object to get the relevant text.
             '---------------------------------------------------------------------------
             oMsg = Nothing
             Dim bHaveMsg As Boolean = False
@@ -186,30 +186,30 @@ Public Class TextExtractor
         Dim iMax As Integer
         Dim iRecCount As Integer
         Dim oExtractor As TextExtractor
-        Dim msDetect As String = oMsg.FromAddressNOLDAP
+        Dim sValue As String = oMsg.FromAddressNOLDAP
         Dim rec As iwantedue.OutlookStorage.Recipient
         ' Uses the sender address, falling back to the From value, and null becomes "".
-        If String.IsNullOrEmpty(msDetect) Then msDetect = ""
-        If msDetect = "" Then
-            msDetect = oMsg.From
+        If String.IsNullOrEmpty(sValue) Then sValue = ""
+        If sValue = "" Then
+            sValue = oMsg.From
         End If
-        If String.IsNullOrEmpty(msDetect) Then msDetect = ""
-        Dim sText As String = "From: " & msDetect & vbCrLf
+        If String.IsNullOrEmpty(sValue) Then sValue = ""
+        Dim sText As String = "From: " & sValue & vbCrLf
         '*****************************************************************
         ' Retrieve Recipients from oMsg.
         '-----------------------------------------------------------------
         sText &= "To:  "
         iRecCount = 0
         For Each rec In oMsg.Recipients
-            msDetect = rec.EmailNOLDAP
-            If String.IsNullOrEmpty(msDetect) Then msDetect = ""
-            If msDetect = "" Then
-                msDetect = rec.DisplayName
+            sValue = rec.EmailNOLDAP
+            If String.IsNullOrEmpty(sValue) Then sValue = ""
+            If sValue = "" Then
+                sValue = rec.DisplayName
             End If
-            If String.IsNullOrEmpty(msDetect) Then msDetect = ""
+            If String.IsNullOrEmpty(sValue) Then sValue = ""
             ' Recipients with neither an address nor a display name are left out.
-            If msDetect <> "" Then
-                sText &= msDetect & ", "
+            If sValue <> "" Then
+                sText &= sValue & ", "
                 iRecCount += 1
             End If
         Next
@@ -218,25 +218,25 @@ Public Class TextExtractor
             sText = sText.Substring(0, sText.Length - 2)
         End If
         sText &= vbCrLf
-        msDetect = ""
+        sValue = ""
         Try
             ' If the date cannot be read, the Sent line stays empty. The month name follows
             ' the current culture.
-            msDetect = oMsg.ReceivedOrSentTime.ToString("dd MMM yyyy HH:mm:ss")
+            sValue = oMsg.ReceivedOrSentTime.ToString("dd MMM yyyy HH:mm:ss")
         Catch ex As Exception
 
         End Try
-        If String.IsNullOrEmpty(msDetect) Then msDetect = ""
-        sText &= "Sent: " & msDetect
+        If String.IsNullOrEmpty(sValue) Then sValue = ""
+        sText &= "Sent: " & sValue
         sText &= vbCrLf
-        msDetect = ""
+        sValue = ""
         Try
-            msDetect = oMsg.Subject
+            sValue = oMsg.Subject
         Catch ex As Exception
 
         End Try
         ' The subject is written on its own line with no label.
-        sText &= msDetect
+        sText &= sValue
         sText &= vbCrLf
         sText &= oMsg.BodyText
         iMax = oMsg.Attachments.Count

@@ -315,7 +315,6 @@ Public Class clsDSElement
 
         'get body
         Dim strBody As String = oMsg.BodyRTF
-        Dim strOut As String
         Dim intPos1 As Integer
         Dim intPos2 As Integer
 
@@ -395,7 +394,6 @@ Public Class clsDSElement
         End If
 
         'remove attachment list if exists
-        intPos1 = InStr(mstrDocText, "<!-- field: Filename -->", vbTextCompare)
         ' Removes only the first table holding the attachment marker. It searches back from the
         ' marker to "<table", then forward to "</table", and skips 8 more characters to pass
         ' "</table>".
@@ -481,7 +479,6 @@ Public Class clsDSElement
         strHTML = strHTML & vbCrLf
         strHTML = strHTML & vbCrLf & "<!-- ]] Fields-->"
 
-        intPos = InStr(1, mstrDocText, "<BODY", vbTextCompare)
         intPos = mstrDocText.IndexOf("<BODY", StringComparison.CurrentCultureIgnoreCase)
         If intPos >= 0 Then
             ' Searching from the tag start skips any attributes inside the tag.

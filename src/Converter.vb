@@ -136,7 +136,7 @@ Public Class Converter
             ' Other formats come back exactly as the engine produced them.
             If (moDTConverter.OutputStringMaxSize > 0) Then
                 Select Case moDTConverter.OutputFormat
-                    Case CType(226, OutputFormats), CType(256, OutputFormats)
+                    Case OutputType.html, CType(256, OutputFormats)
                         lsOutput = CorrectTruncatedHTML(lsOutput)
                 End Select
             End If
